@@ -1,0 +1,91 @@
+Imports System
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+
+''' <summary>
+''' Test listener that serves one client at a time and answers every connection with the same fixed
+''' HTML page.
+''' </summary>
+Public Class SynchronousSocketListener
+
+    ' Incoming data from the client.
+    Public Shared data As String = Nothing
+
+    Public Shared Sub StartListening()
+		' New Byte(1024) allocates 1025 bytes.
+		Dim bytes As Byte() = New Byte(1024) {}
+
+        ' Establish the local endpoint for the socket.
+        Dim ipHostInfo As IPHostEntry = Dns.Resolve(Dns.GetHostName())
+        ' Only the first resolved address is used. Bind needs it to be IPv4, because the socket is
+        ' created as InterNetwork.
+        Dim ipAddress As IPAddress = ipHostInfo.AddressList(0)
+        Dim localEndPoint As IPEndPoint = New IPEndPoint(ipAddress, 11000)
+
+        ' Create a TCP/IP socket.
+        Dim listener As Socket = New Socket(AddressFamily.InterNetwork, _
+            SocketType.Stream, ProtocolType.Tcp)
+
+		Console.WriteLine( _
+		"I just set the following properties of socket: " & _
+		"Address Family = " & listener.AddressFamily.ToString() & "" & Chr(13) & "" &  _
+		"SocketType = " & listener.SocketType.ToString() & "" & Chr(13)  & "" & _
+		"ProtocolType = " & listener.ProtocolType.ToString())
+
+        ' Bind the socket to the local endpoint and listen for incoming connections.
+        Try
+            listener.Bind(localEndPoint)
+            ' Up to 10 pending connections are queued before Accept takes them.
+            listener.Listen(10)
+
+            While True
+                ' Start listening for connections.
+                Console.WriteLine("Waiting for a connection...")
+                Dim handler As Socket = listener.Accept()
+
+                ' Incoming data from the client.
+                data = Nothing
+
+				bytes = New Byte(1024) {}
+                ' A single Receive is done, so a request longer than the buffer, or one split
+                ' across packets, is only partly read.
+                Dim bytesRec As Integer = handler.Receive(bytes)
+                data = data + Encoding.ASCII.GetString(bytes, 0, bytesRec)
+                Console.WriteLine("Text received : {0}", data)
+
+                ' Send HTML to client
+                data = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD " & _
+               "HTML 4.0 Transitional//EN"" > " & Chr(13) & "" & _
+               "<HTML><HEAD>" & Chr(13) & "" & _
+               "<META http-equiv=Content-Type content=""text/html; " & _
+               "charset=shift_jis"">" & _
+               "</HEAD>" & Chr(13) & "<BODY>abcdef</BODY></HTML>"
+
+				bytes = Encoding.ASCII.GetBytes(data)
+                handler.Send(bytes)
+                ' Shutdown before Close lets the client see end of stream, which ends the read
+                ' loop in mySocket.socketSendReceive.
+                handler.Shutdown(SocketShutdown.Both)
+                handler.Close()
+            End While
+
+        Catch e As Exception
+            Console.WriteLine(e.ToString())
+        End Try
+
+        ' The accept loop never exits on its own, so this is reached only after an exception.
+        Console.WriteLine(Chr(13) & "Press ENTER to continue...")
+        Console.Read()
+
+    End Sub 'StartListening
+
+    Public Shared Sub Main()
+        Environment.ExitCode = Main2(Environment.GetCommandLineArgs())
+    End Sub
+
+    Public Shared Function Main2(ByVal [args] As String()) As Integer
+        StartListening()
+        Return 0
+    End Function
+End Class
