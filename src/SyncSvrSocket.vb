@@ -181,6 +181,8 @@ Partial Public Class SyncSvrSocket
 	''' </summary>
 	Public Sub ClsConnectAll()
 		Dim i As Short
+		' Read once: closing the server socket lets the relay's threads clear this slot meanwhile.
+		Dim wCltSocket As System.Net.Sockets.Socket
 		For i = 0 To MAXTRNSNo - 1
 			If SvrSocket(i) Is Nothing Then
 			Else
@@ -190,11 +192,12 @@ Partial Public Class SyncSvrSocket
 				End If
 			End If
 
-			If CltSocket(i) Is Nothing Then
+			wCltSocket = CltSocket(i)
+			If wCltSocket Is Nothing Then
 			Else
-				If CltSocket(i).Connected Then
+				If wCltSocket.Connected Then
                     ConsMsgOut(10, TransactionNo, "SVR1202-I", "CLT Soc Close No=" + i.ToString())
-                    CltSocket(i).Close()
+                    wCltSocket.Close()
 				End If
 			End If
 		Next

@@ -43,13 +43,15 @@ Public Class TRNSCont
     End Sub
 
     ''' <summary>
-    ''' Both flags start True; each direction clears its own flag when it ends.
+    ''' Both flags start True; each direction clears its own flag when it ends. The slot's object is
+    ''' reused, so the server of its previous transaction is forgotten here.
     ''' </summary>
     Public Sub SetTRNInfo(ByVal TRNSNo As Short, ByVal TransactionNo As Long)
         CTRNSNo = TRNSNo
         CTransactionNo = TransactionNo
         CCLTFlg = True
         CSVRFlg = True
+        CSVRName = Nothing
     End Sub
     ''' <summary>
     ''' SVRflg True marks the server-bound side as done, False the client-bound side. The slot is
@@ -523,6 +525,7 @@ Public Class TRNSCont
         Dim RCVMSG As String
         Dim sptitle() As Char = sp.ToCharArray
         Dim STbmsg As [Byte]()
+        Dim RCVSock As Socket
 
         If CCltSocket.Connected And CSvrSocket.Connected Then
             Svx = True
@@ -535,10 +538,11 @@ Public Class TRNSCont
         Do While Svx
             Try
                 RCVMSG = Nothing
-                avail = CSvrSocket.Available
+                RCVSock = CSvrSocket
+                avail = RCVSock.Available
                 ConsMsgOut(50, CTransactionNo, "TRN0301-I", _
                         "SVR AVAIL=" & avail.ToString)
-                rlen = CSvrSocket.Receive(buffer)
+                rlen = RCVSock.Receive(buffer)
                 RCVMSG = RCVMSG & Encoding.ASCII.GetString(buffer, 0, rlen)
 
                 If rlen <> 0 Then
@@ -547,9 +551,9 @@ Public Class TRNSCont
                     ConsMsgOut(70, CTransactionNo, "TRN0361-I", _
                                 "MSG to CLT:" & RCVMSG)
                 Else
-                    ' Zero bytes from the server end the relay unless a switch is in progress; in
-                    ' that case the new socket is awaited below.
-                    If CSVRChgFlg = False Then
+                    ' Zero bytes from the server end the relay unless a switch is in progress (the
+                    ' new socket is awaited below) or has already replaced the socket read from.
+                    If CSVRChgFlg = False And RCVSock Is CSvrSocket Then
                         CCltSocket.Shutdown(SocketShutdown.Send)
                         ConsMsgOut(50, CTransactionNo, "TRN0303-I", _
                                     "CLT Socket Shutdown")
