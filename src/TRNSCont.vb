@@ -538,10 +538,10 @@ Public Class TRNSCont
         Do While Svx
             Try
                 RCVMSG = Nothing
-                RCVSock = CSvrSocket
-                avail = RCVSock.Available
+                avail = CSvrSocket.Available
                 ConsMsgOut(50, CTransactionNo, "TRN0301-I", _
                         "SVR AVAIL=" & avail.ToString)
+                RCVSock = CSvrSocket
                 rlen = RCVSock.Receive(buffer)
                 RCVMSG = RCVMSG & Encoding.ASCII.GetString(buffer, 0, rlen)
 

@@ -7,4 +7,5 @@ dotnet build listener
 dotnet build tests
 packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
-unshare -n sh -c "ip link set lo up && xvfb-run -a mono '$runner' tests/bin/Debug/net48/HTTPDestPrj.Tests.dll -parallel none"
+# -noreset: Xvfb restarting after an early client leaves can refuse Mono's display connection.
+unshare -n sh -c "ip link set lo up && xvfb-run -a -s '-screen 0 1280x1024x24 -noreset' mono '$runner' tests/bin/Debug/net48/HTTPDestPrj.Tests.dll -parallel none"
