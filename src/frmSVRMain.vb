@@ -54,7 +54,7 @@ Public Class frmSVRMain
     End Sub
 
     ''' <summary>
-    ''' The accept loop ends on the connection that carries this <Disconnect>.
+    ''' The accept loop ends on the connection that carries this &lt;Disconnect&gt;.
     ''' </summary>
     Private Sub btnStop_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnStop.Click
         If SSSocket Is Nothing Then Exit Sub
