@@ -44,35 +44,42 @@ Public Class SynchronousSocketListener
                 Console.WriteLine("Waiting for a connection...")
                 Dim handler As Socket = listener.Accept()
 
-                ' Incoming data from the client.
-                data = Nothing
+                ' A client that drops its connection ends only its own exchange.
+                Try
+                    ' Incoming data from the client.
+                    data = Nothing
 
-				bytes = New Byte(1024) {}
-                ' A single Receive is done, so a request longer than the buffer, or one split
-                ' across packets, is only partly read.
-                Dim bytesRec As Integer = handler.Receive(bytes)
-                data = data + Encoding.ASCII.GetString(bytes, 0, bytesRec)
-                Console.WriteLine("Text received : {0}", data)
+					bytes = New Byte(1024) {}
+                    ' A single Receive is done, so a request longer than the buffer, or one split
+                    ' across packets, is only partly read.
+                    Dim bytesRec As Integer = handler.Receive(bytes)
+                    data = data + Encoding.ASCII.GetString(bytes, 0, bytesRec)
+                    Console.WriteLine("Text received : {0}", data)
 
-                ' Send HTML to client
-                data = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD " & _
-               "HTML 4.0 Transitional//EN"" > " & Chr(13) & "" & _
-               "<HTML><HEAD>" & Chr(13) & "" & _
-               "<META http-equiv=Content-Type content=""text/html; " & _
-               "charset=shift_jis"">" & _
-               "</HEAD>" & Chr(13) & "<BODY>abcdef</BODY></HTML>"
+                    ' Send HTML to client
+                    data = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD " & _
+                   "HTML 4.0 Transitional//EN"" > " & Chr(13) & "" & _
+                   "<HTML><HEAD>" & Chr(13) & "" & _
+                   "<META http-equiv=Content-Type content=""text/html; " & _
+                   "charset=shift_jis"">" & _
+                   "</HEAD>" & Chr(13) & "<BODY>abcdef</BODY></HTML>"
 
-				bytes = Encoding.ASCII.GetBytes(data)
-                handler.Send(bytes)
-                ' Shutdown before Close lets the client see end of stream, which ends the read
-                ' loop in mySocket.socketSendReceive.
-                handler.Shutdown(SocketShutdown.Both)
-                handler.Close()
+					bytes = Encoding.ASCII.GetBytes(data)
+                    handler.Send(bytes)
+                    ' Shutdown before Close lets the client see end of stream, which ends the read
+                    ' loop in mySocket.socketSendReceive.
+                    handler.Shutdown(SocketShutdown.Both)
+                    handler.Close()
+                Catch e As SocketException
+                    Console.WriteLine(e.ToString())
+                    handler.Close()
+                End Try
             End While
 
         Catch e As Exception
             Console.WriteLine(e.ToString())
         End Try
+        listener.Close()
 
         ' The accept loop never exits on its own, so this is reached only after an exception.
         Console.WriteLine(Chr(13) & "Press ENTER to continue...")

@@ -55,24 +55,27 @@ Public Class TRNSCont
     End Sub
     ''' <summary>
     ''' SVRflg True marks the server-bound side as done, False the client-bound side. The slot is
-    ''' released by the call that finds the other flag already False.
+    ''' released by the call that finds the other flag already False; the lock lets only one
+    ''' of two calls ending together find it.
     ''' </summary>
     Public Sub ClrConnetFLG(ByVal SVRflg As Boolean)
-        If SVRflg Then
-            CSVRFlg = False
-            If CCLTFlg = False Then
-                ConsMsgOut(40, CTransactionNo, "TRN0501-I", _
-                     "TRN OBJ RESET(SVR) " & CTRNSNo.ToString)
-                CSSSocket.ClrTRNSockUseFlg(CTRNSNo)
+        SyncLock Me
+            If SVRflg Then
+                CSVRFlg = False
+                If CCLTFlg = False Then
+                    ConsMsgOut(40, CTransactionNo, "TRN0501-I", _
+                         "TRN OBJ RESET(SVR) " & CTRNSNo.ToString)
+                    CSSSocket.ClrTRNSockUseFlg(CTRNSNo)
+                End If
+            Else
+                CCLTFlg = False
+                If CSVRFlg = False Then
+                    ConsMsgOut(40, CTransactionNo, "TRN0502-I", _
+                         "TRN OBJ RESET(CLT) " & CTRNSNo.ToString)
+                    CSSSocket.ClrTRNSockUseFlg(CTRNSNo)
+                End If
             End If
-        Else
-            CCLTFlg = False
-            If CSVRFlg = False Then
-                ConsMsgOut(40, CTransactionNo, "TRN0502-I", _
-                     "TRN OBJ RESET(CLT) " & CTRNSNo.ToString)
-                CSSSocket.ClrTRNSockUseFlg(CTRNSNo)
-            End If
-        End If
+        End SyncLock
     End Sub
     Public Sub SetCltSocket(ByRef CLTSocket As Socket)
         CCltSocket = CLTSocket
@@ -200,6 +203,7 @@ Public Class TRNSCont
     Private Function connectSocket(ByVal server As String, ByVal port As Integer) As Socket
         Dim s As Socket = Nothing
         Dim iphe As IPHostEntry = Nothing
+        Dim tmpS As Socket = Nothing
         Try
             ' Look up server using DNS
             iphe = Dns.Resolve(server)
@@ -207,7 +211,6 @@ Public Class TRNSCont
 
             Dim address As IPAddress
             Dim endPoint As IPEndPoint
-            Dim tmpS As Socket
             ' With an empty server name no connect is attempted and Nothing is returned.
             If server <> "" Then
                 ' The first address that connects wins. A failing Connect throws into the Catch,
@@ -239,6 +242,8 @@ Public Class TRNSCont
             ConsMsgOut(60, CTransactionNo, "TRN0442-W", "Source : " & ex.Source)
             ConsMsgOut(60, CTransactionNo, "TRN0443-W", "Message : " & ex.Message)
 
+        Finally
+            If s Is Nothing And Not (tmpS Is Nothing) Then tmpS.Close()
         End Try
 
         Return s
@@ -356,11 +361,19 @@ Public Class TRNSCont
             ConsMsgOut(60, CTransactionNo, "TRN0131-W", "SocketException caught!!!")
             ConsMsgOut(60, CTransactionNo, "TRN0132-W", "Source : " & ex.Source)
             ConsMsgOut(60, CTransactionNo, "TRN0133-W", "Message : " & ex.Message)
+            CCltSocket.Close()
+            If Not (CSvrSocket Is Nothing) Then CSvrSocket.Close()
+            ClrConnetFLG(True)
+            ClrConnetFLG(False)
 
         Catch ex As Exception
             ConsMsgOut(60, CTransactionNo, "TRN0141-W", "Exception caught!!!")
             ConsMsgOut(60, CTransactionNo, "TRN0142-W", "Source : " & ex.Source)
             ConsMsgOut(60, CTransactionNo, "TRN0143-W", "Message : " & ex.Message)
+            CCltSocket.Close()
+            If Not (CSvrSocket Is Nothing) Then CSvrSocket.Close()
+            ClrConnetFLG(True)
+            ClrConnetFLG(False)
 
         End Try
 
@@ -432,21 +445,24 @@ Public Class TRNSCont
                                 '処理の始まったソケットをシャットダウンする。
                                 Cmut.WaitOne()
                                 ' Cmut stays held until the new socket is stored, which keeps
-                                ' SendToClt in its wait.
-                                Me.CSvrSocket.Shutdown(SocketShutdown.Send)
-                                ConsMsgOut(40, CTransactionNo, "TRN0273-I", _
-                                        "SVR Socket Shutdown")
-                                ConsMsgOut(30, CTransactionNo, "TRN0274-I", _
-                                        "Target SVR Name=" & SVRName1 & _
-                                        " Port=" & RestPort.ToString & _
-                                        " Dir=" & SVRDir1)
-                                ttsock = connectSocket(SVRName1, RestPort)
-                                ConsMsgOut(40, CTransactionNo, "TRN0275-I", _
-                                        "SVR New Socket Connect!")
-                                ' Replaces CSvrSocket, which SendToClt reads from once the mutex
-                                ' is released.
-                                SetSvrSocket(ttsock)
-                                Cmut.ReleaseMutex()
+                                ' SendToClt in its wait; it is released even when this throws.
+                                Try
+                                    Me.CSvrSocket.Shutdown(SocketShutdown.Send)
+                                    ConsMsgOut(40, CTransactionNo, "TRN0273-I", _
+                                            "SVR Socket Shutdown")
+                                    ConsMsgOut(30, CTransactionNo, "TRN0274-I", _
+                                            "Target SVR Name=" & SVRName1 & _
+                                            " Port=" & RestPort.ToString & _
+                                            " Dir=" & SVRDir1)
+                                    ttsock = connectSocket(SVRName1, RestPort)
+                                    ConsMsgOut(40, CTransactionNo, "TRN0275-I", _
+                                            "SVR New Socket Connect!")
+                                    ' Replaces CSvrSocket, which SendToClt reads from once the mutex
+                                    ' is released.
+                                    SetSvrSocket(ttsock)
+                                Finally
+                                    Cmut.ReleaseMutex()
+                                End Try
                                 ConsMsgOut(40, CTransactionNo, "TRN0272-I", _
                                         "SVR Change Prosess end")
 
@@ -576,6 +592,8 @@ Public Class TRNSCont
                             "CLT Send Restart")
                     Svx = True
                 End If
+                ' A replaced server socket that has ended is no longer read by either thread.
+                If rlen = 0 And Not (RCVSock Is CSvrSocket) Then RCVSock.Close()
             Catch ex As SocketException
                 ConsMsgOut(60, CTransactionNo, "TRN0331-W", "SocketException caught!!!")
                 ConsMsgOut(60, CTransactionNo, "TRN0332-W", "Source : " & ex.Source)

@@ -22,6 +22,7 @@ Public Class TermSoc
     Private Function connectSocket(ByVal server As String, ByVal port As Integer) As Socket
         Dim s As Socket = Nothing
         Dim iphe As IPHostEntry = Nothing
+        Dim tmpS As Socket = Nothing
         Try
             ' Look up server using DNS
             iphe = Dns.Resolve(server)
@@ -37,7 +38,7 @@ Public Class TermSoc
 
 
                 Dim endPoint As New IPEndPoint(address, port)
-                Dim tmpS As New Socket(endPoint.AddressFamily, _
+                tmpS = New Socket(endPoint.AddressFamily, _
                                     SocketType.Stream, ProtocolType.Tcp)
                 tmpS.Connect(endPoint)
 
@@ -56,6 +57,8 @@ Public Class TermSoc
             ConsMsgOut(60, 0, "TRM0141-W", "Exception caught!!!")
             ConsMsgOut(60, 0, "TRM0142-W", "Source : " & ex.Source)
             ConsMsgOut(60, 0, "TRM0143-W", "Message : " & ex.Message)
+        Finally
+            If s Is Nothing And Not (tmpS Is Nothing) Then tmpS.Close()
         End Try
 
         Return s
@@ -71,10 +74,11 @@ Public Class TermSoc
         Dim rbuff(255) As Byte
         Dim rstr As String = Nothing
         Dim rlen As Integer
+        Dim s As Socket = Nothing
 
         Try
             ' Connect using a TCP connection
-            Dim s As Socket = connectSocket(server, port)
+            s = connectSocket(server, port)
 
             ' Make sure the connection was made successfully
             If s Is Nothing Then
@@ -96,6 +100,8 @@ Public Class TermSoc
             ConsMsgOut(60, 0, "TRM0241-W", "Exception caught!!!")
             ConsMsgOut(60, 0, "TRM0242-W", "Source : " & ex.Source)
             ConsMsgOut(60, 0, "TRM0243-W", "Message : " & ex.Message)
+        Finally
+            If Not (s Is Nothing) Then s.Close()
         End Try
 
         Return rstr

@@ -18,6 +18,7 @@ Public Class mySocket
             ByVal port As Integer) As Socket
         Dim s As Socket = Nothing
         Dim hostEntry As IPHostEntry = Nothing
+        Dim tempSocket As Socket = Nothing
 
         Try
             ' Get host related information.
@@ -36,7 +37,7 @@ Public Class mySocket
 			    Debug.WriteLine("ipad=" & address.ToString())
 			    Dim ipe As IPEndPoint = New _
 				    IPEndPoint(address, port)
-			    Dim tempSocket As Socket = New Socket(ipe.AddressFamily, _
+			    tempSocket = New Socket(ipe.AddressFamily, _
 				    SocketType.Stream, ProtocolType.Tcp)
 
 			    tempSocket.Connect(ipe)
@@ -55,6 +56,8 @@ Public Class mySocket
             Console.WriteLine("Exception caught!!!")
             Console.WriteLine("Source : " + e.Source)
             Console.WriteLine("Message : " + e.Message)
+        Finally
+            If s Is Nothing And Not (tempSocket Is Nothing) Then tempSocket.Close()
         End Try
 
 		' This is Nothing when no address connected or when any exception was caught, so callers
@@ -94,6 +97,7 @@ Public Class mySocket
             bytes = s.Receive(rcvBytes, rcvBytes.Length, 0)
             Debug.WriteLine("CL RCV1=" & ASCII.GetString(rcvBytes, 0, bytes))
         Loop
+        s.Close()
         Return page
     End Function 'socketSendReceive 
 

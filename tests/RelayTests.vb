@@ -101,17 +101,23 @@ Public Class RelayTests
         Dim svA As New BackEnd("A")
         Dim form As frmSVRMain = StartRelay(40, "DEST,,localhost," & svA.Port & ",0,0,0")
 
+        ' A client that resets before its first request gives its slot back.
+        Using wReset As Socket = Connect(form)
+            wReset.LingerState = New LingerOption(True, 0)
+        End Using
+        WaitLog(form, "TRN OBJ RESET")
+
         Using wRelayed As Socket = Connect(form), wIdle As Socket = Connect(form)
             Assert.EndsWith("<b>A</b>", Ask(wRelayed, "/"))
             form.btnConnectNum.PerformClick()
-            WaitLog(form, "SVR1001-I 00000002 Connect Num=2/32000")
+            WaitLog(form, "SVR1001-I 00000003 Connect Num=2/32000")
             form.btnOpnSockNum.PerformClick()
-            WaitLog(form, "SVR1101-I 00000002 SVR OpnSoc Num=1/1")
-            WaitLog(form, "SVR1102-I 00000002 CLT OpnSoc Num=2/2")
+            WaitLog(form, "SVR1101-I 00000003 SVR OpnSoc Num=1/1")
+            WaitLog(form, "SVR1102-I 00000003 CLT OpnSoc Num=2/2")
 
             form.btnClsConnectAll.PerformClick()
-            WaitLog(form, "SVR1201-I 00000002 SVR Soc Close No=0")
-            WaitLog(form, "SVR1202-I 00000002 CLT Soc Close No=1")
+            WaitLog(form, "SVR1201-I 00000003 SVR Soc Close No=0")
+            WaitLog(form, "SVR1202-I 00000003 CLT Soc Close No=1")
             Assert.Equal(0, wRelayed.Receive(New Byte(9) {}))
             Assert.Equal(0, wIdle.Receive(New Byte(9) {}))
         End Using
