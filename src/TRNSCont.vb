@@ -259,16 +259,14 @@ Public Class TRNSCont
         Dim csSock As Socket
         Dim STSVRName As String
         Dim STSVRDir As String
-        Dim STbmsg As [Byte]()
 
         ' Refreshed per transaction so a level change reaches relays started later.
         MSGLevel = CSSSocket.GetMSGLevel
         Try
             'クライアントのデータ受信
 
-            RCVStr = Nothing
             rlen = CCltSocket.Receive(buffer)
-            RCVStr = RCVStr & Encoding.ASCII.GetString(buffer, 0, rlen)
+            RCVStr = Encoding.ASCII.GetString(buffer, 0, rlen)
 
             ConsMsgOut(50, CTransactionNo, "TRN0109-I", _
                     "CLT AVAIL=" & CCltSocket.Available.ToString)
@@ -321,7 +319,6 @@ Public Class TRNSCont
                         ConsMsgOut(30, CTransactionNo, "TRN0105-I", _
                             "SVR Connection Established Address/Port = " & RemoteAdr.Address.ToString & " / " & RemoteAdr.Port.ToString)
 
-                        STbmsg = System.Text.Encoding.ASCII.GetBytes(RCVStr)
                         ' The received bytes are forwarded as they are, not re-encoded from
                         ' RCVStr, so non-ASCII bytes pass through unchanged.
                         CSvrSocket.Send(buffer, rlen, 0)
@@ -399,7 +396,6 @@ Public Class TRNSCont
 
         Do While loopflg
             Try
-                RCVMSG = Nothing
                 ' Reset for each block. It is True only during a switch, so SendToClt can tell a
                 ' replaced server from a real end.
                 CSVRChgFlg = False
@@ -417,7 +413,7 @@ Public Class TRNSCont
                 ConsMsgOut(50, CTransactionNo, "TRN0201-I", _
                         "CLT AVAIL=" & avail.ToString)
                 rlen = CCltSocket.Receive(buffer)
-                RCVMSG = RCVMSG & Encoding.ASCII.GetString(buffer, 0, rlen)
+                RCVMSG = Encoding.ASCII.GetString(buffer, 0, rlen)
                 ' Zero bytes means the client closed its sending side. The half-close is passed on
                 ' to the server and the loop ends.
                 If rlen <> 0 Then
@@ -534,13 +530,8 @@ Public Class TRNSCont
         Dim buffer(10240) As [Byte]
         Dim rlen As Integer
         Dim avail As Integer
-        Dim sp As String = " " & vbCr
-        Dim sendflg As Boolean
         Dim Svx As Boolean
-        Dim sSVXflg As Boolean
         Dim RCVMSG As String
-        Dim sptitle() As Char = sp.ToCharArray
-        Dim STbmsg As [Byte]()
         Dim RCVSock As Socket
 
         If CCltSocket.Connected And CSvrSocket.Connected Then
@@ -548,21 +539,17 @@ Public Class TRNSCont
         Else
             Svx = False
         End If
-        sendflg = False
-        sSVXflg = True
 
         Do While Svx
             Try
-                RCVMSG = Nothing
                 avail = CSvrSocket.Available
                 ConsMsgOut(50, CTransactionNo, "TRN0301-I", _
                         "SVR AVAIL=" & avail.ToString)
                 RCVSock = CSvrSocket
                 rlen = RCVSock.Receive(buffer)
-                RCVMSG = RCVMSG & Encoding.ASCII.GetString(buffer, 0, rlen)
+                RCVMSG = Encoding.ASCII.GetString(buffer, 0, rlen)
 
                 If rlen <> 0 Then
-                    STbmsg = System.Text.Encoding.ASCII.GetBytes(RCVMSG)
                     CCltSocket.Send(buffer, rlen, 0)
                     ConsMsgOut(70, CTransactionNo, "TRN0361-I", _
                                 "MSG to CLT:" & RCVMSG)

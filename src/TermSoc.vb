@@ -73,7 +73,6 @@ Public Class TermSoc
         ' Reply of up to 256 bytes; its content is not decoded.
         Dim rbuff(255) As Byte
         Dim rstr As String = Nothing
-        Dim rlen As Integer
         Dim s As Socket = Nothing
 
         Try
@@ -90,7 +89,7 @@ Public Class TermSoc
             ' Send request to the server
             s.Send(msg, msg.Length, 0)
             ' Receive the server reply
-            rlen = s.Receive(rbuff, rbuff.Length, 0)
+            s.Receive(rbuff, rbuff.Length, 0)
             s.Close()
         Catch ex As SocketException
             ConsMsgOut(60, 0, "TRM0231-W", "SocketException caught!!!")
@@ -108,7 +107,7 @@ Public Class TermSoc
     End Function
 
     Public Sub main(ByVal host As String, ByVal port As Integer)
-        Dim reply As String = socketSendReceive(host, port)
+        socketSendReceive(host, port)
     End Sub
     Public Sub New(ByVal frmMain As frmSVRMain)
         CfrmSVRMain = frmMain

@@ -127,7 +127,7 @@ Public Class mySocket
 
 
      Public Sub main2(ByVal host As String, ByVal port As Integer)
-        Dim reply As String = socketSendReceive(host, port)
+        socketSendReceive(host, port)
 
     End Sub 'Main
 
