@@ -378,11 +378,11 @@ Public Class TRNSCont
     Private Sub SendToSvr()
         'ソケットがコネクトされている間繰り返し受信
         Dim buffer(10240) As [Byte]
-        Dim RestPort As Integer
+        Dim SVRPort1 As Integer
         Dim rlen As Integer
         Dim avail As Integer
         Dim flg0len As Boolean = False
-        Dim ttsock As Socket
+        Dim csSock As Socket
         Dim loopflg As Boolean
         Dim RCVMSG As String
 
@@ -422,10 +422,10 @@ Public Class TRNSCont
                         'メッセージがあれば
                         Dim SVRName1 As String = ""
                         Dim SVRDir1 As String = ""
-                        If FindSVRName(RCVMSG, SVRName1, RestPort, SVRDir1) Then
+                        If FindSVRName(RCVMSG, SVRName1, SVRPort1, SVRDir1) Then
                             ' The same host and port keep the open connection even when the
                             ' directory differs.
-                            If CSVRName = SVRName1 And CSVRPort = RestPort Then
+                            If CSVRName = SVRName1 And CSVRPort = SVRPort1 Then
                                 ConsMsgOut(40, CTransactionNo, "TRN0271-I", _
                                     "Same SVR Adrs Dir=" & SVRDir1)
                             Else
@@ -433,7 +433,7 @@ Public Class TRNSCont
                                 ' zero bytes from it, waits on Cmut instead of closing the client.
                                 CSVRChgFlg = True
                                 CSVRName = SVRName1
-                                CSVRPort = RestPort
+                                CSVRPort = SVRPort1
                                 CSVRDir = SVRDir1
                                 ConsMsgOut(40, CTransactionNo, "TRN0272-I", _
                                         "SVR Change Prosess start")
@@ -448,14 +448,14 @@ Public Class TRNSCont
                                             "SVR Socket Shutdown")
                                     ConsMsgOut(30, CTransactionNo, "TRN0274-I", _
                                             "Target SVR Name=" & SVRName1 & _
-                                            " Port=" & RestPort.ToString & _
+                                            " Port=" & SVRPort1.ToString & _
                                             " Dir=" & SVRDir1)
-                                    ttsock = connectSocket(SVRName1, RestPort)
+                                    csSock = connectSocket(SVRName1, SVRPort1)
                                     ConsMsgOut(40, CTransactionNo, "TRN0275-I", _
                                             "SVR New Socket Connect!")
                                     ' Replaces CSvrSocket, which SendToClt reads from once the mutex
                                     ' is released.
-                                    SetSvrSocket(ttsock)
+                                    SetSvrSocket(csSock)
                                 Finally
                                     Cmut.ReleaseMutex()
                                 End Try
@@ -530,17 +530,17 @@ Public Class TRNSCont
         Dim buffer(10240) As [Byte]
         Dim rlen As Integer
         Dim avail As Integer
-        Dim Svx As Boolean
+        Dim loopflg As Boolean
         Dim RCVMSG As String
         Dim RCVSock As Socket
 
         If CCltSocket.Connected And CSvrSocket.Connected Then
-            Svx = True
+            loopflg = True
         Else
-            Svx = False
+            loopflg = False
         End If
 
-        Do While Svx
+        Do While loopflg
             Try
                 avail = CSvrSocket.Available
                 ConsMsgOut(50, CTransactionNo, "TRN0301-I", _
@@ -560,7 +560,7 @@ Public Class TRNSCont
                         CCltSocket.Shutdown(SocketShutdown.Send)
                         ConsMsgOut(50, CTransactionNo, "TRN0303-I", _
                                     "CLT Socket Shutdown")
-                        Svx = False
+                        loopflg = False
                     Else
                         ConsMsgOut(40, CTransactionNo, "TRN0304-W", _
                                     "Server Change Detect")
@@ -577,7 +577,7 @@ Public Class TRNSCont
                     Cmut.ReleaseMutex()
                     ConsMsgOut(40, CTransactionNo, "TRN0372-I", _
                             "CLT Send Restart")
-                    Svx = True
+                    loopflg = True
                 End If
                 ' A replaced server socket that has ended is no longer read by either thread.
                 If rlen = 0 And Not (RCVSock Is CSvrSocket) Then RCVSock.Close()
@@ -585,12 +585,12 @@ Public Class TRNSCont
                 ConsMsgOut(60, CTransactionNo, "TRN0331-W", "SocketException caught!!!")
                 ConsMsgOut(60, CTransactionNo, "TRN0332-W", "Source : " & ex.Source)
                 ConsMsgOut(60, CTransactionNo, "TRN0333-W", "Message : " & ex.Message)
-                Svx = False
+                loopflg = False
             Catch ex As Exception
                 ConsMsgOut(60, CTransactionNo, "TRN0341-W", "Exception caught!!!")
                 ConsMsgOut(60, CTransactionNo, "TRN0342-W", "Source : " & ex.Source)
                 ConsMsgOut(60, CTransactionNo, "TRN0343-W", "Message : " & ex.Message)
-                Svx = False
+                loopflg = False
             End Try
         Loop
         ' The client is closed if the server is gone or was never set; the check below closes it
