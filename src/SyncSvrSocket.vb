@@ -6,25 +6,25 @@ Partial Public Class SyncSvrSocket
 	Public CfrmSVRMain As frmSVRMain
 	
 	''' <summary>
-	''' Arrays declared (32000) have 32001 elements, so index MAXTRNSNo is also valid. That value is
+	''' Arrays declared (MAXTRNSNo) have one element more, so index MAXTRNSNo is also valid. That value is
 	''' what ResurveTRNSock returns when every slot is taken.
 	''' </summary>
-	Private TRNSCNT(32000) As TRNSCont
-	Private TRNSockUseFlg(32000) As Boolean
+	Private TRNSCNT(MAXTRNSNo) As TRNSCont
+	Private TRNSockUseFlg(MAXTRNSNo) As Boolean
 	Private TRNSockPtr As Short
 
-	Private CltSocket(32000) As System.Net.Sockets.Socket
-	Private SvrSocket(32000) As System.Net.Sockets.Socket
+	Private CltSocket(MAXTRNSNo) As System.Net.Sockets.Socket
+	Private SvrSocket(MAXTRNSNo) As System.Net.Sockets.Socket
 
     Private TransactionNo As Long
 	'-- SVR TABLE --
-	Public SVRDefCMD(1000) As String		  '  HTTP Command(ex. GET /index.html HTTP/1.1)
-	Public SVRDir(1000) As String		  '  Request URL Top(ex. GET /index.html HTTP/1.1)
-	Public SVRName(1000) As String			  '  HTTP Server:dell.example.com:443 
-	Public SVRPort(1000) As Integer				' HTTP Server Port:dell.example.com:443 (must be no use)
-	Public SVRSTTime(1000) As Integer        		' HTTP Server Permit  StartTime(00000000-2190000) : AM/PM = 0:00-23:00    
-	Public SVREDTime(1000) As Integer        		' HTTP Server Permit  EndTime(00000000-2190000) : AM/PM = 0:00-23:00    
-	Public SVRWeek(1000) As Short         		' HTTP Server Permit  Week: 1234567:Mon/Tues/Wed/Thu/Fri/Sat/Sun 
+	Public SVRDefCMD(MAXSVRDestLst) As String		  '  HTTP Command(ex. GET /index.html HTTP/1.1)
+	Public SVRDir(MAXSVRDestLst) As String		  '  Request URL Top(ex. GET /index.html HTTP/1.1)
+	Public SVRName(MAXSVRDestLst) As String			  '  HTTP Server:dell.example.com:443 
+	Public SVRPort(MAXSVRDestLst) As Integer				' HTTP Server Port:dell.example.com:443 (must be no use)
+	Public SVRSTTime(MAXSVRDestLst) As Integer        		' HTTP Server Permit  StartTime(00000000-2190000) : AM/PM = 0:00-23:00    
+	Public SVREDTime(MAXSVRDestLst) As Integer        		' HTTP Server Permit  EndTime(00000000-2190000) : AM/PM = 0:00-23:00    
+	Public SVRWeek(MAXSVRDestLst) As Short         		' HTTP Server Permit  Week: 1234567:Mon/Tues/Wed/Thu/Fri/Sat/Sun 
     Public SVRDestLstLNo As Short                
 	Public Const MAXTRNSNo As Short = 32000
 	Public Const MAXSVRDestLst As Short = 1000

@@ -29,8 +29,8 @@ Public Class SynchronousSocketListener
 
 		Console.WriteLine( _
 		"I just set the following properties of socket: " & _
-		"Address Family = " & listener.AddressFamily.ToString() & "" & Chr(13) & "" &  _
-		"SocketType = " & listener.SocketType.ToString() & "" & Chr(13)  & "" & _
+		"Address Family = " & listener.AddressFamily.ToString() & vbCr & _
+		"SocketType = " & listener.SocketType.ToString() & vbCr & _
 		"ProtocolType = " & listener.ProtocolType.ToString())
 
         ' Bind the socket to the local endpoint and listen for incoming connections.
@@ -58,11 +58,11 @@ Public Class SynchronousSocketListener
 
                     ' Send HTML to client
                     data = "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD " & _
-                   "HTML 4.0 Transitional//EN"" > " & Chr(13) & "" & _
-                   "<HTML><HEAD>" & Chr(13) & "" & _
+                   "HTML 4.0 Transitional//EN"" > " & vbCr & _
+                   "<HTML><HEAD>" & vbCr & _
                    "<META http-equiv=Content-Type content=""text/html; " & _
                    "charset=shift_jis"">" & _
-                   "</HEAD>" & Chr(13) & "<BODY>abcdef</BODY></HTML>"
+                   "</HEAD>" & vbCr & "<BODY>abcdef</BODY></HTML>"
 
 					bytes = Encoding.ASCII.GetBytes(data)
                     handler.Send(bytes)
@@ -82,7 +82,7 @@ Public Class SynchronousSocketListener
         listener.Close()
 
         ' The accept loop never exits on its own, so this is reached only after an exception.
-        Console.WriteLine(Chr(13) & "Press ENTER to continue...")
+        Console.WriteLine(vbCr & "Press ENTER to continue...")
         Console.Read()
 
     End Sub 'StartListening
@@ -91,7 +91,7 @@ Public Class SynchronousSocketListener
         Environment.ExitCode = Main2(Environment.GetCommandLineArgs())
     End Sub
 
-    Public Shared Function Main2(ByVal [args] As String()) As Integer
+    Public Shared Function Main2(ByVal args As String()) As Integer
         StartListening()
         Return 0
     End Function

@@ -321,7 +321,7 @@ Public Class TRNSCont
 
                         ' The received bytes are forwarded as they are, not re-encoded from
                         ' RCVStr, so non-ASCII bytes pass through unchanged.
-                        CSvrSocket.Send(buffer, rlen, 0)
+                        CSvrSocket.Send(buffer, rlen, SocketFlags.None)
 
                         ConsMsgOut(70, CTransactionNo, "TRN0161-I", _
                                         "MSG to SVR:" & RCVStr)
@@ -463,17 +463,17 @@ Public Class TRNSCont
                                         "SVR Change Prosess end")
 
                             End If
-                            CSvrSocket.Send(buffer, rlen, 0)
+                            CSvrSocket.Send(buffer, rlen, SocketFlags.None)
                             ConsMsgOut(70, CTransactionNo, "TRN0261-I", _
                                         "MSG to SVR:" & RCVMSG)
                         Else
                             ' No rule matched; the block still goes to the current server.
-                            CSvrSocket.Send(buffer, rlen, 0)
+                            CSvrSocket.Send(buffer, rlen, SocketFlags.None)
                             ConsMsgOut(70, CTransactionNo, "TRN0262-I", _
                                             "MSG to SVR:" & RCVMSG)
                         End If
                     Else
-                        CSvrSocket.Send(buffer, rlen, 0)
+                        CSvrSocket.Send(buffer, rlen, SocketFlags.None)
                         ConsMsgOut(70, CTransactionNo, "TRN0263-I", _
                                         "MSG to SVR:" & RCVMSG)
 
@@ -550,7 +550,7 @@ Public Class TRNSCont
                 RCVMSG = Encoding.ASCII.GetString(buffer, 0, rlen)
 
                 If rlen <> 0 Then
-                    CCltSocket.Send(buffer, rlen, 0)
+                    CCltSocket.Send(buffer, rlen, SocketFlags.None)
                     ConsMsgOut(70, CTransactionNo, "TRN0361-I", _
                                 "MSG to CLT:" & RCVMSG)
                 Else

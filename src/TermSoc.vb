@@ -87,9 +87,9 @@ Public Class TermSoc
             ConsMsgOut(10, 0, "TRM0202-I", "Disconnect MSG Send")
 
             ' Send request to the server
-            s.Send(msg, msg.Length, 0)
+            s.Send(msg, msg.Length, SocketFlags.None)
             ' Receive the server reply
-            s.Receive(rbuff, rbuff.Length, 0)
+            s.Receive(rbuff, rbuff.Length, SocketFlags.None)
             s.Close()
         Catch ex As SocketException
             ConsMsgOut(60, 0, "TRM0231-W", "SocketException caught!!!")

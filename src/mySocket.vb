@@ -87,14 +87,14 @@ Public Class mySocket
         Debug.WriteLine("Connect Successful")
 
         ' Send request to the server.
-        s.Send(sendBytes, sendBytes.Length, 0)
+        s.Send(sendBytes, sendBytes.Length, SocketFlags.None)
 
         ' Receive the server text stream.
         bytes = 1
         ' This reads until the peer closes its side and Receive returns 0. Each chunk is only
         ' written to the debug output.
         Do While bytes > 0
-            bytes = s.Receive(rcvBytes, rcvBytes.Length, 0)
+            bytes = s.Receive(rcvBytes, rcvBytes.Length, SocketFlags.None)
             Debug.WriteLine("CL RCV1=" & ASCII.GetString(rcvBytes, 0, bytes))
         Loop
         s.Close()
