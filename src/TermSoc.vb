@@ -90,7 +90,6 @@ Public Class TermSoc
             s.Send(msg, msg.Length, SocketFlags.None)
             ' Receive the server reply
             s.Receive(rbuff, rbuff.Length, SocketFlags.None)
-            s.Close()
         Catch ex As SocketException
             ConsMsgOut(60, 0, "TRM0231-W", "SocketException caught!!!")
             ConsMsgOut(60, 0, "TRM0232-W", "Source : " & ex.Source)
